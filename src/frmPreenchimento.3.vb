@@ -191,7 +191,7 @@ Partial Public Class frmPreenchimento
 
     End Function
 
-    Private Sub cmdPreencher_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmdPreencher_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPreencher.Click
         Me.lblMensagem.Text = ""
         If Me.Visible = False Then
             FechaMsgFixa()

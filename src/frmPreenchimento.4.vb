@@ -11,7 +11,7 @@ Partial Public Class frmPreenchimento
     ''' another page, which brings the flow back here. Because each step is triggered by the
     ''' previous page, the order of the cases is not the order of the flow.
     ''' </summary>
-    Private Sub WBrowser_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+    Private Sub WBrowser_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WBrowser.DocumentCompleted
         lblStatus.Text = LCase(e.Url.ToString)
         ProgressBar1.Value = 0
         ' Once bFinalPreenchimento is set, later loads only update the status label and the

@@ -23,7 +23,7 @@ Partial Public Class frmPreenchimento
     ''' portal's confirmation box by expecting cTextoMsgbox and the "OK" button. The Navigating
     ''' handler runs the same block, so one navigation can arm Timer1 from both events.
     ''' </summary>
-    Private Sub WBrowser_Navigated(sender As Object, e As WebBrowserNavigatedEventArgs)
+    Private Sub WBrowser_Navigated(sender As Object, e As WebBrowserNavigatedEventArgs) Handles WBrowser.Navigated
         lblStatus.Text = e.Url.ToString()
 
         If bInicoPreenchimento Then
@@ -43,7 +43,7 @@ Partial Public Class frmPreenchimento
         End If
     End Sub
 
-    Private Sub WBrowser_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs)
+    Private Sub WBrowser_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs) Handles WBrowser.Navigating
         lblStatus.Text = e.Url.ToString
 
         If bInicoPreenchimento Then
@@ -66,7 +66,7 @@ Partial Public Class frmPreenchimento
     ''' <summary>
     ''' Cancelling keeps every page in WBrowser, where the timers and DOM calls can reach it.
     ''' </summary>
-    Private Sub WBrowser_NewWindow(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Private Sub WBrowser_NewWindow(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles WBrowser.NewWindow
         e.Cancel = True
     End Sub
 
@@ -74,7 +74,7 @@ Partial Public Class frmPreenchimento
     ''' Progress of -1, or progress beyond the maximum, is ignored. The empty Catch swallows
     ''' overflow from CInt and range errors from the progress bar.
     ''' </summary>
-    Private Sub WBrowser_ProgressChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserProgressChangedEventArgs)
+    Private Sub WBrowser_ProgressChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserProgressChangedEventArgs) Handles WBrowser.ProgressChanged
         If e.CurrentProgress <> -1 Then
             If e.CurrentProgress <= e.MaximumProgress Then
                 Try
@@ -89,7 +89,7 @@ Partial Public Class frmPreenchimento
         End If
     End Sub
 
-    Private Sub WBrowser_StatusTextChanged(sender As Object, e As System.EventArgs)
+    Private Sub WBrowser_StatusTextChanged(sender As Object, e As System.EventArgs) Handles WBrowser.StatusTextChanged
         lblStatus.Text = WBrowser.StatusText
     End Sub
 
@@ -97,8 +97,8 @@ Partial Public Class frmPreenchimento
     ''' The chosen folder becomes strCaminhoXML. Later code builds file paths by concatenating names
     ''' directly onto it.
     ''' </summary>
-    Private Sub Button1_Click(sender As System.Object, e As System.EventArgs)
-        If IO.Directory.Exists(txtLocalXml.Text) Then
+    Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles Button1.Click
+        If System.IO.Directory.Exists(txtLocalXml.Text) Then
             FolderBrowserDialog1.SelectedPath = txtLocalXml.Text
         End If
         If FolderBrowserDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -113,7 +113,7 @@ Partial Public Class frmPreenchimento
     ''' One-shot poll for the browser's script message box. It disables itself on entry and re-arms
     ''' only when no box is found, so handling one box stops polling until other code arms it again.
     ''' </summary>
-    Private Sub Timer1_Tick(sender As System.Object, e As System.EventArgs)
+    Private Sub Timer1_Tick(sender As System.Object, e As System.EventArgs) Handles Timer1.Tick
         Dim TelaMsgBox As IntPtr
         Dim TelaBotao As IntPtr
         Dim TelaCampo As IntPtr
@@ -257,7 +257,7 @@ FimMsgBox:
     ''' Enter applies the typed folder the same way as the browse button, but without checking that
     ''' it exists.
     ''' </summary>
-    Private Sub txtLocalXml_KeyDown(sender As System.Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub txtLocalXml_KeyDown(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles txtLocalXml.KeyDown
         If e.KeyCode = Keys.Enter Then
             strCaminhoXML = txtLocalXml.Text
             StringBarraFinal(strCaminhoXML, True)
@@ -269,7 +269,7 @@ FimMsgBox:
     ''' Fills the upload dialog. The name field is reached through ComboBoxEx32, then ComboBox, then
     ''' Edit, and a missing level is logged under its class name.
     ''' </summary>
-    Private Sub Timer2_Tick(sender As System.Object, e As System.EventArgs)
+    Private Sub Timer2_Tick(sender As System.Object, e As System.EventArgs) Handles Timer2.Tick
         Dim TelaMsgBox As IntPtr
         Dim TelaBotao As IntPtr
         Dim Result As IntPtr
@@ -341,7 +341,7 @@ FimMsgBox:
     ''' <summary>
     ''' Both sides of each comparison are lower-cased, so the case of the literals does not matter.
     ''' </summary>
-    Private Sub WBEmix_DocumentCompleted(sender As Object, e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+    Private Sub WBEmix_DocumentCompleted(sender As Object, e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WBEmix.DocumentCompleted
         lblStatus.Text = e.Url.ToString.ToLower
         Me.ProgressBar1.Value = 0
 
@@ -367,15 +367,15 @@ FimMsgBox:
 
     End Sub
 
-    Private Sub WBEmix_Navigated(sender As Object, e As WebBrowserNavigatedEventArgs)
+    Private Sub WBEmix_Navigated(sender As Object, e As WebBrowserNavigatedEventArgs) Handles WBEmix.Navigated
         lblStatus.Text = e.Url.ToString
     End Sub
 
-    Private Sub WBEmix_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs)
+    Private Sub WBEmix_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs) Handles WBEmix.Navigating
         lblStatus.Text = e.Url.ToString
     End Sub
 
-    Private Sub WBEmix_ProgressChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserProgressChangedEventArgs)
+    Private Sub WBEmix_ProgressChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserProgressChangedEventArgs) Handles WBEmix.ProgressChanged
         If e.CurrentProgress <> -1 Then
             If e.CurrentProgress <= e.MaximumProgress Then
                 Try
@@ -390,7 +390,7 @@ FimMsgBox:
         End If
     End Sub
 
-    Private Sub WBEmix_StatusTextChanged(sender As Object, e As System.EventArgs)
+    Private Sub WBEmix_StatusTextChanged(sender As Object, e As System.EventArgs) Handles WBEmix.StatusTextChanged
         lblStatus.Text = WBEmix.StatusText
     End Sub
 
@@ -399,7 +399,7 @@ FimMsgBox:
     ''' then the Save As box is filled and confirmed. Every path re-arms the timer at TentaDenovo
     ''' except the Exit Sub after Save As.
     ''' </summary>
-    Private Sub Timer3_Tick(sender As System.Object, e As System.EventArgs)
+    Private Sub Timer3_Tick(sender As System.Object, e As System.EventArgs) Handles Timer3.Tick
         Dim TelaMsgBox As IntPtr
         Dim TelaBotao As IntPtr
         Dim TelaCampo As IntPtr
@@ -499,8 +499,8 @@ FimMsgBox:
                     Else
                         NomeArquivoRetorno &= "_" & cNrTransmissao & ".XML"
                     End If
-                    If IO.File.Exists(NomeArquivoRetorno) Then
-                        IO.File.Delete(NomeArquivoRetorno)
+                    If System.IO.File.Exists(NomeArquivoRetorno) Then
+                        System.IO.File.Delete(NomeArquivoRetorno)
                         DelayCampo(True)
                     End If
                 ElseIf nTipoPreenchimento = 9 Then
@@ -575,7 +575,7 @@ TentaDenovo:
     ''' constructor throw. The PNG under IMG is temporary. Only the PDF in strCaminhoXML remains.
     ''' </summary>
     Private Sub GravarImagemTela(ByVal strArquivoImagem As String)
-        If Not IO.Directory.Exists(strCaminhoXML & "\IMG") Then IO.Directory.CreateDirectory(strCaminhoXML & "\IMG")
+        If Not System.IO.Directory.Exists(strCaminhoXML & "\IMG") Then System.IO.Directory.CreateDirectory(strCaminhoXML & "\IMG")
 
 
         Dim ImagemTela As New Bitmap(WBrowser.ClientRectangle.Width, _
@@ -589,7 +589,7 @@ TentaDenovo:
         VerificarArquivoSalvo(strCaminhoXML & "\IMG\" & strArquivoImagem & ".PNG")
         Call GerarPDFImagem(strArquivoImagem)
 
-        IO.File.Delete(strCaminhoXML & "\IMG\" & strArquivoImagem & ".PNG")
+        System.IO.File.Delete(strCaminhoXML & "\IMG\" & strArquivoImagem & ".PNG")
 
     End Sub
 
@@ -623,7 +623,7 @@ TentaDenovo:
     ''' Closes any script-error box each tick and never disables itself. It then either reloads
     ''' strLinkAtual or advances the filling step named in strOndeEstou.
     ''' </summary>
-    Private Sub timerScriptErrros_Tick(sender As System.Object, e As System.EventArgs)
+    Private Sub timerScriptErrros_Tick(sender As System.Object, e As System.EventArgs) Handles timerScriptErrros.Tick
         Dim TelaMsgBox As IntPtr
         Dim Result As IntPtr
 
