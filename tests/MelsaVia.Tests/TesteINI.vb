@@ -1,9 +1,9 @@
 Public Class TesteINI
     <Fact>
-    Public Sub LerINIGravaOPadraoEGravarIniTrocaOValor()
-        Dim strPasta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(strPasta)
+    Public Sub LerINIGravaOPadraoQueFaltaEGravarIniTrocaOValor()
+        Dim strPasta As String = NovaPasta()
         File.WriteAllText(Path.Combine(strPasta, "MelsaVia.ini"), "[CONFIGURACAO]" & vbLf & "DEBUG=FALSE" & vbLf)
+        ' The program names its INI file with "\", as nomeArquivoINI does.
         Dim strArquivo As String = strPasta & "\MelsaVia.ini"
 
         Assert.Equal("30000", LerINI("CONFIGURACAO", "TEMPO_ESPERA", "30000", strArquivo))
