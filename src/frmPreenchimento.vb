@@ -134,7 +134,7 @@ Partial Public Class frmPreenchimento
         lblMensagem.Text = strTexto
         If Me.Visible Then Exit Sub
         If IsNothing(frmMsgFixa) Then
-            frmMsgFixa = New Form With {.Text = Me.Text, .Size = New Size(420, 90), .FormBorderStyle = FormBorderStyle.FixedToolWindow, .StartPosition = FormStartPosition.CenterScreen, .TopMost = True, .ShowInTaskbar = False}
+            frmMsgFixa = New Form With {.Text = Me.Text, .Size = New Size(420, 90), .FormBorderStyle = FormBorderStyle.FixedToolWindow, .StartPosition = FormStartPosition.CenterScreen, .ControlBox = False, .TopMost = True, .ShowInTaskbar = False}
             frmMsgFixa.Controls.Add(New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter})
         End If
         frmMsgFixa.Controls(0).Text = strTexto

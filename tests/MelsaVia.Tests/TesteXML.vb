@@ -93,6 +93,7 @@ Public Class TesteXML
         Assert.Equal("LI1", LerXML("ADICAO", "NODE_ADICOES", 0, "NR_LI"))
         Assert.Equal("001", LerXML("CONTA", "NODE_PAGAMENTOS", 0, "NR_BANCO"))
         Assert.Equal("10.5", LerXML("PAGAMENTO", "NODE_PAGAMENTOS", 1, "VALOR"))
+        Assert.Equal("10.5", LerXML("VALOR", "NODE_PAGAMENTOS", 1))
         Assert.Equal("11", LerXML("AFRMM", "", 0, "NUMERO_CE", "", 2))
 
         Assert.Equal("", LerXML("NR_LI", "NODE_ADICOES", 2, "", "", 0))
