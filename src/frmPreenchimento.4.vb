@@ -550,6 +550,7 @@ Partial Public Class frmPreenchimento
                 bPostBack = False
                 If bInicoPreenchimento = False Then Exit Sub
                 GravaXMLRetornoRegistroLI(WBrowser)
+                If nTipoPreenchimento = 8 Then FecharPrograma()
                 If bModoAutomatico = True Then
                     WBrowser.Navigate(IIf(bModoEmix = True, "acesso.siscomexnet.com.br", cLinkSiscomex) & "/siscomexImpweb-7/private_siscomeximpweb_inicio.do")
                 End If

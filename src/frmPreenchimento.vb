@@ -179,20 +179,14 @@ Partial Public Class frmPreenchimento
         strOndeEstou = "ADICAO"
     End Sub
 
+    ''' <summary>
+    ''' Fills the LI page and sends it; liweb_diagnostico_li.do, the page that follows, writes the return.
+    ''' </summary>
     Private Sub PreencheLI()
         bPostBack = True
         Mensagem("PREENCHENDO LI " & TrataProcesso(LerXML("ID_PROCESSO")))
         PreencheCamposXML(Xml.DocumentElement, "")
         WBrowser.Document.GetElementById("enviar").InvokeMember("click")
-        DelayCampo(True)
-        If bModoAutomatico Then
-            WBrowser.Navigate(IIf(bModoEmix = True, "acesso.siscomexnet.com.br", cLinkSiscomex) & "/siscomexImpweb-7/private_siscomeximpweb_inicio.do")
-        Else
-            bInicoPreenchimento = False
-            bFinalPreenchimento = True
-            Mensagem("PREENCHIMENTO FINALIZADO")
-            Me.Cursor = Cursors.Default
-        End If
     End Sub
 
     Private Sub ConsultaAFRMM()

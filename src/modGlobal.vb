@@ -179,7 +179,23 @@ Module modGlobal
         xmlErro.Save(strArquivo)
     End Sub
 
+    ''' <summary>
+    ''' Ends the program. An AFRMM run first writes the outcome of each CE (aCEMercantes) to
+    ''' RET_X.XML, X being cNomeArqEstPropria without extension: an AFRMM element each, a child
+    ''' per field.
+    ''' </summary>
     Public Sub FecharPrograma()
+        If aCEMercantes.Count > 0 Then
+            Dim xmlRetorno As New XmlDocument
+            Dim xmlRaiz As XmlNode = xmlRetorno.AppendChild(xmlRetorno.CreateElement("RETORNO"))
+            For Each estCE As frmPreenchimento.AFRMMStruct In aCEMercantes
+                Dim xmlCE As XmlElement = AdicionaNo(xmlRaiz, "AFRMM", "")
+                For Each campo As Reflection.FieldInfo In GetType(frmPreenchimento.AFRMMStruct).GetFields()
+                    AdicionaNo(xmlCE, campo.Name, campo.GetValue(estCE) & "")
+                Next
+            Next
+            xmlRetorno.Save(strCaminhoXML & "RET_" & System.IO.Path.GetFileNameWithoutExtension(cNomeArqEstPropria) & ".XML")
+        End If
         End
     End Sub
 
@@ -189,12 +205,16 @@ Module modGlobal
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Saves the page's text to RET_X.XML, X being cNomeArqLI without extension or, with no LI
+    ''' file, cNrTransmissao.
+    ''' </summary>
     Public Sub GravaXMLRetornoRegistroLI(ByVal wb As WebBrowser)
         Dim xmlRetorno As New XmlDocument
         Dim xmlRaiz As XmlNode = xmlRetorno.AppendChild(xmlRetorno.CreateElement("RETORNO"))
         AdicionaNo(xmlRaiz, "NR_TRANSMISSAO", cNrTransmissao)
         AdicionaNo(xmlRaiz, "TEXTO", wb.Document.Body.InnerText)
-        xmlRetorno.Save(strCaminhoXML & "RET_" & cNrTransmissao & ".XML")
+        xmlRetorno.Save(strCaminhoXML & "RET_" & IIf(cNomeArqLI = "", cNrTransmissao, System.IO.Path.GetFileNameWithoutExtension(cNomeArqLI)) & ".XML")
     End Sub
 
     ''' <summary>
@@ -216,7 +236,7 @@ Module modGlobal
 
     Private Function AdicionaNo(ByVal xmlPai As XmlNode, ByVal strNome As String, ByVal strTexto As String) As XmlElement
         Dim xmlNo As XmlElement = xmlPai.OwnerDocument.CreateElement(strNome)
-        xmlNo.InnerText = strTexto
+        If strTexto <> "" Then xmlNo.InnerText = strTexto
         xmlPai.AppendChild(xmlNo)
         Return xmlNo
     End Function
