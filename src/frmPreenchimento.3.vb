@@ -46,13 +46,11 @@ Partial Public Class frmPreenchimento
             ' one with parameters, is read as UTF-8 text below.
             If strContentype = "application/zip" Then
                 Dim streamReceiveByte As Stream = response.GetResponseStream()
-                Dim StreamZipResponde As New StreamReader(streamReceiveByte, System.Text.Encoding.Default)
-                Dim strtextReturned As String = StreamZipResponde.ReadToEnd()
                 ' The zip takes the upper-cased XML name without ".XML" in the same folder, e.g.
                 ' "di01.xml" gives "DI01.zip".
                 Dim stwZip As String = strCaminhoXML & Replace(UCase(cNomeArqEstPropria), ".XML", "") & ".zip"
-                Dim stwGRavar As New StreamWriter(stwZip, False, System.Text.Encoding.Default)
-                stwGRavar.Write(strtextReturned)
+                Dim stwGRavar As New FileStream(stwZip, FileMode.Create)
+                streamReceiveByte.CopyTo(stwGRavar)
                 stwGRavar.Close()
                 Try
                     If System.IO.File.Exists(stwZip) Then
@@ -98,6 +96,7 @@ Partial Public Class frmPreenchimento
                 Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
                 strout = reader.ReadToEnd()
             End If
+            response.Close()
         Catch ex As WebException
             ' ProtocolError means the server answered with an error status; its body is returned
             ' so the caller sees the API's message. Other failures end the program.
@@ -105,6 +104,7 @@ Partial Public Class frmPreenchimento
                 Dim response As HttpWebResponse = CType(ex.Response, HttpWebResponse)
                 Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
                 strout = reader.ReadToEnd()
+                response.Close()
             Else
                 GravaXMLErro(ex.Message.ToString)
                 FecharPrograma()
@@ -171,6 +171,12 @@ Partial Public Class frmPreenchimento
                         End If
                     Next r
                 End If
+            Catch s_ex As System.Net.Mail.SmtpFailedRecipientException When nTenta <= 1 AndAlso (s_ex.StatusCode = System.Net.Mail.SmtpStatusCode.MailboxBusy OrElse s_ex.StatusCode = System.Net.Mail.SmtpStatusCode.MailboxUnavailable)
+                ' A single failed recipient comes as this singular exception.
+                FechaMsgFixa()
+                Threading.Thread.Sleep(5000)
+                nTenta = nTenta + 1
+                Continue Do
             Catch ex As Exception
                 FechaMsgFixa()
                 nTenta = 0

@@ -633,6 +633,7 @@ Partial Public Class frmPreenchimento
                     DelayCampo(False)
                 Loop Until WebTmp.ReadyState = WebBrowserReadyState.Complete
                 GravaXMLRetornoConsultaLI(WebTmp, WBrowser)
+                WebTmp.Dispose()
                 ' A single query (nTotArq = 0) closes the program here. In batch mode the run
                 ' returns to the start page for the next file.
                 If nTotArq = 0 Then

@@ -517,8 +517,7 @@ FimMsgBox:
                 Else
                     NomeArquivoRetorno = (strCaminhoXML & nomeArquivoAtual.ToString)
                 End If
-                ' The ".XML" test looks at the proposed name, not at the name built above.
-                If InStr(nomeArquivoAtual.ToString.ToUpper, ".XML") = 0 And nTipoPreenchimento <> 9 And nTipoPreenchimento <> 15 Then
+                If InStr(Path.GetFileName(NomeArquivoRetorno).ToUpper, ".XML") = 0 And nTipoPreenchimento <> 9 And nTipoPreenchimento <> 15 Then
                     NomeArquivoRetorno &= ".XML"
                 End If
                 SendMessage(tmp, WM_SETTEXT, 0, NomeArquivoRetorno)
@@ -581,11 +580,13 @@ TentaDenovo:
         Dim ImagemTela As New Bitmap(WBrowser.ClientRectangle.Width, _
                                     WBrowser.ClientRectangle.Height - 100)
         Dim ImagemGrafica As Graphics = Graphics.FromImage(ImagemTela)
-        ImagemGrafica.CopyFromScreen(WBrowser.PointToScreen(New Point(0, 0)), New Point(0, 0), New Size(WBrowser.Width, WBrowser.Height - 100))
-        ImagemTela.Save(strCaminhoXML & "\IMG\" & strArquivoImagem & ".PNG")
-
-        ImagemGrafica.Dispose()
-        ImagemTela.Dispose()
+        Try
+            ImagemGrafica.CopyFromScreen(WBrowser.PointToScreen(New Point(0, 0)), New Point(0, 0), New Size(WBrowser.Width, WBrowser.Height - 100))
+            ImagemTela.Save(strCaminhoXML & "\IMG\" & strArquivoImagem & ".PNG")
+        Finally
+            ImagemGrafica.Dispose()
+            ImagemTela.Dispose()
+        End Try
         VerificarArquivoSalvo(strCaminhoXML & "\IMG\" & strArquivoImagem & ".PNG")
         Call GerarPDFImagem(strArquivoImagem)
 

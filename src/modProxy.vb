@@ -34,5 +34,9 @@ Public Class modProxy
 
         ' A zero handle applies the proxy to this process's WinINet sessions only.
         boolReturnValue = InternetSetOption(IntPtr.Zero, INTERNET_OPTION_PROXY, intptrStruct, Marshal.SizeOf(structIPI))
+        ' InternetSetOption keeps its own copy, so the buffers are freed.
+        Marshal.FreeCoTaskMem(intptrStruct)
+        Marshal.FreeHGlobal(structIPI.proxy)
+        Marshal.FreeHGlobal(structIPI.proxyBypass)
     End Sub
 End Class
