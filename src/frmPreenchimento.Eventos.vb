@@ -220,9 +220,9 @@ cliqueOK:
 
                         Dim janelaAtiva As IntPtr
                         janelaAtiva = SetActiveWindow(TelaBotao)
-                        SendMessage(TelaBotao, 245, vbFalse, 0)
+                        SendMessage(TelaBotao, BM_CLICK, vbFalse, 0)
                         DelayCampo(False)
-                        SendNotifyMessage(TelaBotao, 245, vbFalse, Nothing)
+                        SendNotifyMessage(TelaBotao, BM_CLICK, vbFalse, Nothing)
                         DelayCampo(False)
                         Result = SendMessage(TelaBotao, BM_CLICK, 0, Nothing)
                         ' This check must run before the clear below, which erases the text it
@@ -324,8 +324,8 @@ FimMsgBox:
                     ' botão(somente para objetos do tipo PushButton)
                     Dim janelaAtiva As IntPtr
                     janelaAtiva = SetActiveWindow(TelaBotao)
-                    SendMessage(TelaBotao, 245, vbFalse, 0)
-                    SendNotifyMessage(TelaBotao, 245, vbFalse, Nothing)
+                    SendMessage(TelaBotao, BM_CLICK, vbFalse, 0)
+                    SendNotifyMessage(TelaBotao, BM_CLICK, vbFalse, Nothing)
                     Result = SendMessage(TelaBotao, BM_CLICK, 0, Nothing)
 
                 Else
@@ -427,9 +427,9 @@ FimMsgBox:
             If TelaBotao <> 0 Then
                 TelaCampo = SetActiveWindow(TelaMsgBox)
                 ' botão(somente para objetos do tipo PushButton)
-                SendMessage(TelaBotao, 245, vbFalse, 0)
+                SendMessage(TelaBotao, BM_CLICK, vbFalse, 0)
                 DelayCampo(False)
-                SendNotifyMessage(TelaBotao, 245, vbFalse, Nothing)
+                SendNotifyMessage(TelaBotao, BM_CLICK, vbFalse, Nothing)
                 DelayCampo(False)
                 DelayCampo(False)
                 Result = SendMessage(TelaBotao, BM_CLICK, 0, Nothing)
@@ -536,9 +536,9 @@ FimMsgBox:
                     If TelaBotao <> 0 Then
                         TelaCampo = SetActiveWindow(TelaBotao)
                         DelayCampo(False)
-                        SendMessage(TelaBotao, 245, vbFalse, 0)
+                        SendMessage(TelaBotao, BM_CLICK, vbFalse, 0)
                         DelayCampo(False)
-                        SendNotifyMessage(TelaBotao, 245, vbFalse, Nothing)
+                        SendNotifyMessage(TelaBotao, BM_CLICK, vbFalse, Nothing)
                         DelayCampo(False)
                         Result = SendMessage(TelaBotao, BM_CLICK, 0, Nothing)
                         DelayCampo(False)
