@@ -29,8 +29,8 @@ Public Class EnviarEmail
                     arrFile = _email.AnexosEmail.Split(";"c)
 
                     For i As Integer = 0 To arrFile.Length - 1
-                        If Not String.IsNullOrEmpty(arrFile(i).ToString.Trim) Then
-                            Dim anexo As New System.Net.Mail.Attachment(arrFile(i).ToString.Trim, "application/octet-stream")
+                        If Not String.IsNullOrEmpty(arrFile(i).Trim) Then
+                            Dim anexo As New System.Net.Mail.Attachment(arrFile(i).Trim, "application/octet-stream")
                             mensagemEmail.Attachments.Add(anexo)
                         End If
                     Next

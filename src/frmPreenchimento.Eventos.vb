@@ -27,7 +27,7 @@ Partial Public Class frmPreenchimento
         lblStatus.Text = e.Url.ToString()
 
         If bInicoPreenchimento Then
-            Select Case e.Url.LocalPath.ToString
+            Select Case e.Url.LocalPath
                 Case "/importacaoweb-7/ExcluirDI.do"
                     Dim strNrSolic As String
                     strNrSolic = LerXML("ID_PROCESSO", "", 0, "", "", 0)
@@ -47,7 +47,7 @@ Partial Public Class frmPreenchimento
         lblStatus.Text = e.Url.ToString
 
         If bInicoPreenchimento Then
-            Select Case e.Url.LocalPath.ToString
+            Select Case e.Url.LocalPath
                 Case "/importacaoweb-7/ExcluirDI.do"
                     Dim strNrSolic As String
                     strNrSolic = LerXML("ID_PROCESSO", "", 0, "", "", 0)
@@ -214,7 +214,7 @@ Partial Public Class frmPreenchimento
 cliqueOK:
                     ' envia um clique no botão (somente para objetos do tipo PushButton)
                     'BM_CLICK
-                    TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", cTextoBotao)
+                    TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", cTextoBotao)
 
                     If TelaBotao <> 0 Then
 
@@ -288,19 +288,19 @@ FimMsgBox:
             End If
 
             Dim tmp As IntPtr
-            tmp = FindWindowEx(CInt(TelaMsgBox), 0, "ComboBoxEx32", vbNullString)
+            tmp = FindWindowEx(TelaMsgBox, 0, "ComboBoxEx32", vbNullString)
             If tmp = IntPtr.Zero Then
                 GravaXMLErro("handler ComboBoxEx32")
                 FecharPrograma()
             End If
 
-            tmp = FindWindowEx(CInt(tmp), 0, "ComboBox", vbNullString)
+            tmp = FindWindowEx(tmp, 0, "ComboBox", vbNullString)
             If tmp = IntPtr.Zero Then
                 GravaXMLErro("handler ComboBox")
                 FecharPrograma()
             End If
 
-            tmp = FindWindowEx(CInt(tmp), 0, "Edit", vbNullString)
+            tmp = FindWindowEx(tmp, 0, "Edit", vbNullString)
             If tmp = IntPtr.Zero Then
                 GravaXMLErro("handler Edit")
                 FecharPrograma()
@@ -313,9 +313,9 @@ FimMsgBox:
 
             ' The caption in cTextoBotao is tried first, then the English "&Open". The "&" marks
             ' the accelerator key in a caption.
-            TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", cTextoBotao)
+            TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", cTextoBotao)
             If TelaBotao = 0 Then
-                TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", "&Open")
+                TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", "&Open")
             End If
             ' In debug mode the dialog is filled but not confirmed.
             If Not bDebug Then
@@ -419,9 +419,9 @@ FimMsgBox:
                 If Not bDebug Then ShowWindow(TelaMsgBox, SW_HIDE)
             End If
 
-            TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", "&Salvar")
+            TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", "&Salvar")
             If TelaBotao = 0 Then
-                TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", "&Save")
+                TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", "&Save")
             End If
 
             If TelaBotao <> 0 Then
@@ -457,23 +457,23 @@ FimMsgBox:
                 ' DUIViewWndClassName, DirectUIHWND and FloatNotifySink. Any missing level is
                 ' retried on the next tick.
                 If InStr(OS.OSFullName.ToUpper, "MICROSOFT WINDOWS XP") > 0 Then
-                    tmp = FindWindowEx(CInt(TelaMsgBox), 0, "ComboBoxEx32", vbNullString)
+                    tmp = FindWindowEx(TelaMsgBox, 0, "ComboBoxEx32", vbNullString)
                     If tmp = IntPtr.Zero Then GoTo TentaDenovo
                 Else
-                    tmp = FindWindowEx(CInt(TelaMsgBox), 0, "DUIViewWndClassName", vbNullString)
+                    tmp = FindWindowEx(TelaMsgBox, 0, "DUIViewWndClassName", vbNullString)
                     If tmp = IntPtr.Zero Then GoTo TentaDenovo
 
-                    tmp = FindWindowEx(CInt(tmp), 0, "DirectUIHWND", vbNullString)
+                    tmp = FindWindowEx(tmp, 0, "DirectUIHWND", vbNullString)
                     If tmp = IntPtr.Zero Then GoTo TentaDenovo
 
-                    tmp = FindWindowEx(CInt(tmp), 0, "FloatNotifySink", vbNullString)
+                    tmp = FindWindowEx(tmp, 0, "FloatNotifySink", vbNullString)
                     If tmp = IntPtr.Zero Then GoTo TentaDenovo
                 End If
 
-                tmp = FindWindowEx(CInt(tmp), 0, "ComboBox", vbNullString)
+                tmp = FindWindowEx(tmp, 0, "ComboBox", vbNullString)
                 If tmp = IntPtr.Zero Then GoTo TentaDenovo
 
-                tmp = FindWindowEx(CInt(tmp), 0, "Edit", vbNullString)
+                tmp = FindWindowEx(tmp, 0, "Edit", vbNullString)
                 If tmp = IntPtr.Zero Then GoTo TentaDenovo
 
                 ' This reads the file name the browser proposed.
@@ -525,12 +525,12 @@ FimMsgBox:
 
                 ' envia um clique no botão (somente para objetos do tipo PushButton)
                 'BM_CLICK
-                TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", cTextoBotao)
+                TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", cTextoBotao)
 
                 ' In debug mode the dialog is left open, and the Exit Sub still stops polling.
                 If Not bDebug Then
                     If TelaBotao = 0 Then
-                        TelaBotao = FindWindowEx(CInt(TelaMsgBox), 0, "Button", "&Save")
+                        TelaBotao = FindWindowEx(TelaMsgBox, 0, "Button", "&Save")
                     End If
 
                     If TelaBotao <> 0 Then

@@ -21,7 +21,7 @@ Partial Public Class frmPreenchimento
         End If
         ' A server error is detected only from the page title. The solicitation list is the one
         ' exception: it goes back one page instead of ending the run.
-        If InStr(WBrowser.Document.Title.ToUpper.ToString, "HTTP 500", CompareMethod.Binary) > 0 Then
+        If InStr(WBrowser.Document.Title.ToUpper, "HTTP 500", CompareMethod.Binary) > 0 Then
             If e.Url.LocalPath = "/li_web-7/liweb_listar_solicitacoes.do" Then
                 WBrowser.GoBack()
                 Exit Sub
@@ -29,11 +29,11 @@ Partial Public Class frmPreenchimento
             ' In automatic mode the error is written to the error XML and the program closes. In
             ' interactive mode it is only shown.
             If bModoAutomatico = True Then
-                GravaXMLErro(WBrowser.Document.Title.ToUpper.ToString)
+                GravaXMLErro(WBrowser.Document.Title.ToUpper)
                 Mensagem("FINALIZANDO PROGRAMA.")
                 FecharPrograma()
             Else
-                MsgBox(WBrowser.Document.Title.ToUpper.ToString, MsgBoxStyle.Critical)
+                MsgBox(WBrowser.Document.Title.ToUpper, MsgBoxStyle.Critical)
             End If
 
             Exit Sub
@@ -315,10 +315,10 @@ Partial Public Class frmPreenchimento
                         ' When the type field is empty, it is set from the XML and onchange is
                         ' fired. PreencheDI runs only on a load where the field already holds
                         ' cTipoDeclaracao. Any other value does nothing.
-                        If WBrowser.Document.GetElementById("tpDeclaracao").GetAttribute("value").ToString = "" Then
+                        If WBrowser.Document.GetElementById("tpDeclaracao").GetAttribute("value") = "" Then
                             cTipoDeclaracao = LerXML("TIPO_DECLARACAO")
                             PreencheWebBrowser(WBrowser, "tpDeclaracao", cTipoDeclaracao, "value", "onchange")
-                        ElseIf WBrowser.Document.GetElementById("tpDeclaracao").GetAttribute("value").ToString = cTipoDeclaracao Then
+                        ElseIf WBrowser.Document.GetElementById("tpDeclaracao").GetAttribute("value") = cTipoDeclaracao Then
                             PreencheDI()
                         End If
 
@@ -429,7 +429,7 @@ Partial Public Class frmPreenchimento
                     cNrProcessoTemp = LerXML("ID_PROCESSO")
                     cNrProcessoTemp = TrataProcesso(cNrProcessoTemp)
                     'Verifica se ja abriu a DI
-                    If WBrowser.Document.GetElementById("idDI").GetAttribute("value").ToString <> cNrProcessoTemp Then
+                    If WBrowser.Document.GetElementById("idDI").GetAttribute("value") <> cNrProcessoTemp Then
                         WBrowser.Navigate((IIf(bModoEmix = True, "acesso.siscomexnet.com.br", cLinkSiscomex) & "/importacaoweb-7/ElaborarDIMenu.do"))
                         Exit Sub
                     ElseIf InStr(WBrowser.Document.GetElementById("botaoExcluir").OuterHtml, "DISPLAY: none", CompareMethod.Binary) > 0 Then
@@ -929,7 +929,7 @@ Partial Public Class frmPreenchimento
             Case Else
                 DelayCampo(False)
                 If bDebug = True Then
-                    MsgBox(e.Url.LocalPath.ToString)
+                    MsgBox(e.Url.LocalPath)
                 End If
         End Select
     End Sub

@@ -89,7 +89,7 @@ Partial Public Class frmPreenchimento
                         End While
                     End If
                 Catch ex As Exception
-                    GravaXMLErro(ex.Message.ToString)
+                    GravaXMLErro(ex.Message)
                     FecharPrograma()
                 End Try
             Else
@@ -106,11 +106,11 @@ Partial Public Class frmPreenchimento
                 strout = reader.ReadToEnd()
                 response.Close()
             Else
-                GravaXMLErro(ex.Message.ToString)
+                GravaXMLErro(ex.Message)
                 FecharPrograma()
             End If
         Catch ex As Exception
-            GravaXMLErro(ex.Message.ToString)
+            GravaXMLErro(ex.Message)
             FecharPrograma()
         End Try
         Return strout
