@@ -597,7 +597,7 @@ Partial Public Class frmPreenchimento
                     If bBaixaPDF = False And bPostBack = False Then
                         ' Any PDF with the same name in strCaminhoXML is removed before the save
                         ' dialog runs.
-                        If (Not System.IO.File.Exists(strCaminhoXML & cNomeArqLI & ".PDF") = False) Then
+                        If System.IO.File.Exists(strCaminhoXML & cNomeArqLI & ".PDF") Then
                             Kill(strCaminhoXML & cNomeArqLI & ".PDF")
                         End If
                         Mensagem("SALVANDO EXTRATO DA LI " & cNomeArqLI)
