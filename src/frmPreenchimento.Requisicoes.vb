@@ -48,15 +48,15 @@ Partial Public Class frmPreenchimento
                 Dim streamReceiveByte As Stream = response.GetResponseStream()
                 ' The zip takes the upper-cased XML name without ".XML" in the same folder, e.g.
                 ' "di01.xml" gives "DI01.zip".
-                Dim stwZip As String = strCaminhoXML & Replace(UCase(cNomeArqEstPropria), ".XML", "") & ".zip"
-                Dim stwGRavar As New FileStream(stwZip, FileMode.Create)
-                streamReceiveByte.CopyTo(stwGRavar)
-                stwGRavar.Close()
+                Dim strArquivoZip As String = strCaminhoXML & Replace(UCase(cNomeArqEstPropria), ".XML", "") & ".zip"
+                Dim fsGravar As New FileStream(strArquivoZip, FileMode.Create)
+                streamReceiveByte.CopyTo(fsGravar)
+                fsGravar.Close()
                 Try
-                    If System.IO.File.Exists(stwZip) Then
+                    If System.IO.File.Exists(strArquivoZip) Then
                         Dim objZip As Shell32.Shell = New Shell32.Shell()
                         Dim sFolderTo As Shell32.Folder = objZip.NameSpace(strCaminhoXML)
-                        Dim sFolderFrom As Shell32.Folder = objZip.NameSpace(stwZip)
+                        Dim sFolderFrom As Shell32.Folder = objZip.NameSpace(strArquivoZip)
                         ' Para cada um dos itens no arquivo ZIP
                         For Each sFile As Object In sFolderFrom.Items()
                             Dim nome As String = strCaminhoXML & sFile.name
@@ -83,8 +83,8 @@ Partial Public Class frmPreenchimento
                                 End While
                             End If
                         Next
-                        System.IO.File.Delete(stwZip)
-                        While System.IO.File.Exists(stwZip) = True
+                        System.IO.File.Delete(strArquivoZip)
+                        While System.IO.File.Exists(strArquivoZip) = True
                             DelayCampo(False)
                         End While
                     End If
