@@ -217,16 +217,14 @@ Partial Public Class frmPreenchimento
         End If
 
         Me.Cursor = Cursors.WaitCursor
-        ' This local name hides the module-level folder, which is why that folder is reached as
-        ' MelsaVia.strCaminhoXML.
-        Dim strCaminhoXML As String
+        Dim strArquivoXML As String
         If bModoAutomatico And nTipoPreenchimento = 1 Then
-            strCaminhoXML = MelsaVia.strCaminhoXML & cNomeArqLI
+            strArquivoXML = strCaminhoXML & cNomeArqLI
         Else
-            strCaminhoXML = MelsaVia.strCaminhoXML & cboXml.SelectedItem.ToString
+            strArquivoXML = strCaminhoXML & cboXml.SelectedItem.ToString
         End If
 
-        If AbreXML(strCaminhoXML) Then
+        If AbreXML(strArquivoXML) Then
             bInicoPreenchimento = True
             bFinalPreenchimento = False
             ' Only types 3, 1 and 4 navigate. Any other value sets the flags but opens no page.
