@@ -240,7 +240,6 @@ Partial Public Class frmPreenchimento
     End Sub
 
     Private Sub PopUpPagina(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim strTela As String = ""
         cTextoBotao = "Sa&lvar"
         ' The timer is started before navigation, so it runs while the page loads.
         Timer3.Enabled = True
